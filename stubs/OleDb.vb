@@ -1,0 +1,145 @@
+' Stand-in for ADOX (Microsoft ADO Ext. for DDL and Security, a Windows COM library) and for the
+' Jet OLE DB provider behind System.Data.OleDb, neither of which runs under Mono. It holds only what
+' the program calls and hands every database file and statement on to SQLite (Mono.Data.Sqlite).
+Imports System.IO
+Imports System.Runtime.InteropServices
+Imports System.Text.RegularExpressions
+Imports Mono.Data.Sqlite
+
+Namespace Global.ADOX
+    Public Class Catalog
+        ' Makes the empty database file; an empty file is an empty SQLite database.
+        Public Sub Create(ByVal ConnectString As String)
+            Dim path As String = System.Data.OleDb.OleDbConnection.DataSource(ConnectString)
+            If File.Exists(path) Then
+                Throw New COMException("Database already exists: " & path)
+            End If
+            File.Create(path).Close()
+        End Sub
+    End Class
+End Namespace
+
+Namespace Global.System.Data.OleDb
+    Public Class OleDbConnection
+        Friend Connection As SqliteConnection
+
+        Public Sub New(ByVal ConnectionString As String)
+            Connection = New SqliteConnection("Data Source=" & DataSource(ConnectionString))
+        End Sub
+
+        ' The file named by the Data Source part, a backslash read as the directory separator.
+        Friend Shared Function DataSource(ByVal ConnectionString As String) As String
+            Dim path As String = Regex.Match(ConnectionString, "Data Source=([^;]*)", RegexOptions.IgnoreCase).Groups(1).Value
+            Return path.Replace("\"c, Global.System.IO.Path.DirectorySeparatorChar)
+        End Function
+
+        Public Sub Open()
+            Connection.Open()
+        End Sub
+
+        Public ReadOnly Property State As ConnectionState
+            Get
+                Return Connection.State
+            End Get
+        End Property
+
+        Public Function BeginTransaction(ByVal isolationLevel As IsolationLevel) As OleDbTransaction
+            Return New OleDbTransaction(Connection.BeginTransaction(isolationLevel))
+        End Function
+    End Class
+
+    Public Class OleDbTransaction
+        Friend Transaction As SqliteTransaction
+
+        Friend Sub New(ByVal Transaction As SqliteTransaction)
+            Me.Transaction = Transaction
+        End Sub
+
+        Public Sub Commit()
+            Transaction.Commit()
+        End Sub
+
+        Public Sub Rollback()
+            Transaction.Rollback()
+        End Sub
+    End Class
+
+    Public Class OleDbCommand
+        Private Command As New SqliteCommand
+        Private _Connection As OleDbConnection
+        Private _Transaction As OleDbTransaction
+        Public CommandType As CommandType = CommandType.Text
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(ByVal SQL As String, ByVal Connection As OleDbConnection)
+            CommandText = SQL
+            Me.Connection = Connection
+        End Sub
+
+        Public Property Connection As OleDbConnection
+            Get
+                Return _Connection
+            End Get
+            Set(ByVal value As OleDbConnection)
+                _Connection = value
+                Command.Connection = value.Connection
+            End Set
+        End Property
+
+        Public Property Transaction As OleDbTransaction
+            Get
+                Return _Transaction
+            End Get
+            Set(ByVal value As OleDbTransaction)
+                _Transaction = value
+                Command.Transaction = value.Transaction
+            End Set
+        End Property
+
+        ' Jet's AUTOINCREMENT column type becomes SQLite's auto-numbered integer primary key.
+        Public Property CommandText As String
+            Get
+                Return Command.CommandText
+            End Get
+            Set(ByVal value As String)
+                Command.CommandText = Regex.Replace(value, "\bAUTOINCREMENT\b", "INTEGER PRIMARY KEY AUTOINCREMENT", RegexOptions.IgnoreCase)
+            End Set
+        End Property
+
+        Public Function ExecuteNonQuery() As Integer
+            Return Command.ExecuteNonQuery()
+        End Function
+
+        Public Function ExecuteScalar() As Object
+            Return Command.ExecuteScalar()
+        End Function
+
+        Public Function ExecuteReader(ByVal behavior As CommandBehavior) As OleDbDataReader
+            Return New OleDbDataReader(Command.ExecuteReader(behavior))
+        End Function
+    End Class
+
+    Public Class OleDbDataReader
+        Private Reader As SqliteDataReader
+
+        Friend Sub New(ByVal Reader As SqliteDataReader)
+            Me.Reader = Reader
+        End Sub
+
+        Public Function Read() As Boolean
+            Return Reader.Read()
+        End Function
+
+        Default Public ReadOnly Property Item(ByVal name As String) As Object
+            Get
+                Return Reader(name)
+            End Get
+        End Property
+
+        Public Sub Close()
+            Reader.Close()
+        End Sub
+    End Class
+End Namespace
