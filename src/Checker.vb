@@ -59,6 +59,7 @@ Public Class Checker
         ' Concatenating a Boolean writes True or False, which Jet accepts for the YESNO column
         ' UpDown.
         SQLWriter.Execute_Retrieve("UPDATE Servers SET UpDown=" & bolTestDiag & " WHERE ID=" & ID & ";")
+        RaiseEvent gValueOut(iTCPerrorLevel, row)
     End Sub
     Public Delegate Sub gValueOutEventHandler(ByVal gValue As Integer, ByVal gRow As Integer)
     Public Delegate Sub failureOutEventHandler(ByVal gvalue As Integer, ByVal grow As Integer)
