@@ -66,8 +66,6 @@ Namespace Global.System.Data.OleDb
 
     Public Class OleDbCommand
         Private Command As New SqliteCommand
-        Private _Connection As OleDbConnection
-        Private _Transaction As OleDbTransaction
         Public CommandType As CommandType = CommandType.Text
 
         Public Sub New()
@@ -78,31 +76,20 @@ Namespace Global.System.Data.OleDb
             Me.Connection = Connection
         End Sub
 
-        Public Property Connection As OleDbConnection
-            Get
-                Return _Connection
-            End Get
+        Public WriteOnly Property Connection As OleDbConnection
             Set(ByVal value As OleDbConnection)
-                _Connection = value
                 Command.Connection = value.Connection
             End Set
         End Property
 
-        Public Property Transaction As OleDbTransaction
-            Get
-                Return _Transaction
-            End Get
+        Public WriteOnly Property Transaction As OleDbTransaction
             Set(ByVal value As OleDbTransaction)
-                _Transaction = value
                 Command.Transaction = value.Transaction
             End Set
         End Property
 
         ' Jet's AUTOINCREMENT column type becomes SQLite's auto-numbered integer primary key.
-        Public Property CommandText As String
-            Get
-                Return Command.CommandText
-            End Get
+        Public WriteOnly Property CommandText As String
             Set(ByVal value As String)
                 Command.CommandText = Regex.Replace(value, "\bAUTOINCREMENT\b", "INTEGER PRIMARY KEY AUTOINCREMENT", RegexOptions.IgnoreCase)
             End Set
