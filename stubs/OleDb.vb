@@ -8,13 +8,18 @@ Imports Mono.Data.Sqlite
 
 Namespace Global.ADOX
     Public Class Catalog
-        ' Makes the empty database file; an empty file is an empty SQLite database.
+        ' Makes the empty database file; an empty file is an empty SQLite database. Like ADOX, it
+        ' reports every failure as a COM error.
         Public Sub Create(ByVal ConnectString As String)
             Dim path As String = System.Data.OleDb.OleDbConnection.DataSource(ConnectString)
             If File.Exists(path) Then
                 Throw New COMException("Database already exists: " & path)
             End If
-            File.Create(path).Close()
+            Try
+                File.Create(path).Close()
+            Catch excp As Exception
+                Throw New COMException(excp.Message, excp)
+            End Try
         End Sub
     End Class
 End Namespace
@@ -22,6 +27,8 @@ End Namespace
 Namespace Global.System.Data.OleDb
     Public Class OleDbConnection
         Friend Connection As SqliteConnection
+        ' SQLite holds the file open until the statements of every command run on it are disposed.
+        Friend Commands As New List(Of SqliteCommand)
 
         Public Sub New(ByVal ConnectionString As String)
             Connection = New SqliteConnection("Data Source=" & DataSource(ConnectionString))
@@ -35,6 +42,13 @@ Namespace Global.System.Data.OleDb
 
         Public Sub Open()
             Connection.Open()
+        End Sub
+
+        Public Sub Close()
+            For Each cmd As SqliteCommand In Commands
+                cmd.Dispose()
+            Next
+            Connection.Close()
         End Sub
 
         Public ReadOnly Property State As ConnectionState
@@ -79,6 +93,7 @@ Namespace Global.System.Data.OleDb
         Public WriteOnly Property Connection As OleDbConnection
             Set(ByVal value As OleDbConnection)
                 Command.Connection = value.Connection
+                value.Commands.Add(Command)
             End Set
         End Property
 
