@@ -45,14 +45,18 @@ Public Module AddIns
         Dim SQL As String
         SQL = "CREATE TABLE Category (ID AUTOINCREMENT, Category Text);"
         drTest = RunSQL(SQL)
+        If drTest IsNot Nothing Then drTest.Close()
         SQL = "CREATE TABLE Servers (ID AUTOINCREMENT, SessName Text, ServerName Text, SessUserName text, SessPassword Text, SessConsole YESNO, SessWidth Integer, SessHeight Integer, SessPublic YESNO, SessSpan YESNO, SessPort Integer, SessFullscreen YESNO, SessConnFile Text, SessCategory Long, UpDown YESNO);"
         drTest = RunSQL(SQL)
+        If drTest IsNot Nothing Then drTest.Close()
         ' In a freshly created table, Root gets ID 1, which the default server row below uses as
         ' its SessCategory.
         SQL = "INSERT INTO Category (Category) VALUES ('Root');"
         drTest = RunSQL(SQL)
+        If drTest IsNot Nothing Then drTest.Close()
         SQL = "INSERT INTO Servers (SessName, ServerName, SessCategory) Values ('Server-1','Server-1', 1);"
         drTest = RunSQL(SQL)
+        If drTest IsNot Nothing Then drTest.Close()
     End Function
 
     Public Function SetConnStr() As Boolean
@@ -61,8 +65,10 @@ Public Module AddIns
         ' startup folder. The two differ if the working directory changes.
         If Not File.Exists(CurDir() + "\terminal.mdb") Then 'Search for database
             boolTest = CreateAccessDatabase(CurDir() + "\terminal.mdb")
-            CreateDBTables()
-            MsgBox("Default database does not exist yet, or was removed, so a new one was created.", MsgBoxStyle.OkOnly, "Database Creation")
+            If boolTest Then
+                CreateDBTables()
+                MsgBox("Default database does not exist yet, or was removed, so a new one was created.", MsgBoxStyle.OkOnly, "Database Creation")
+            End If
 
         End If
         Dim sbConnString As StringBuilder = New StringBuilder
@@ -110,6 +116,7 @@ Public Module AddIns
                 cmdCommand.CommandText = SQL
                 cmdCommand.ExecuteNonQuery()
                 localTrans.Commit()
+                connExec.Close()
                 Return Nothing
             Else
                 cmdCommand = New OleDbCommand(SQL, connExec)
@@ -122,7 +129,7 @@ Public Module AddIns
             ' Every failure is logged and returns Nothing, so for UP statements the result looks
             ' the same on success and on failure.
             WriteDebug(SQL + vbCrLf + excp.Message + vbCrLf + excp.StackTrace + vbCrLf + connExec.State.ToString())
-
+            connExec.Close()
             Return Nothing
         End Try
 
@@ -198,6 +205,8 @@ Public Module AddIns
             WriteDebug(SQL + vbCrLf + excp.Message + vbCrLf + excp.StackTrace + vbCrLf + connExec.State.ToString())
             ' 0 marks failure, because AUTOINCREMENT IDs start at 1.
             Return 0
+        Finally
+            connExec.Close()
         End Try
     End Function
     Public Function ExecSQLCategory(ByVal SQL As String) As Long
@@ -225,6 +234,8 @@ Public Module AddIns
         Catch excp As Exception
             WriteDebug(SQL + vbCrLf + excp.Message + vbCrLf + excp.StackTrace + vbCrLf + connExec.State.ToString())
             Return 0
+        Finally
+            connExec.Close()
         End Try
     End Function
 

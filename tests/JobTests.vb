@@ -16,6 +16,14 @@ Public Class JobTests
         dr.Close()
     End Function
 
+    Private Declare Function readlink Lib "libc" (ByVal path As String, ByVal buf As Byte(), ByVal size As Integer) As Integer
+
+    ' How many times this process holds terminal.mdb open: once for each connection left open.
+    Private Shared Function OpenFiles() As Integer
+        Dim target(4095) As Byte
+        Return Directory.GetFiles("/proc/self/fd").Count(Function(fd) System.Text.Encoding.UTF8.GetString(target, 0, Math.Max(readlink(fd, target, 4096), 0)).EndsWith("terminal.mdb"))
+    End Function
+
     <Fact>
     Public Sub FirstLaunchMakesTheDatabaseOnce()
         Assert.True(Created)
@@ -25,6 +33,12 @@ Public Class JobTests
         SetConnStr()
         Assert.Equal(rows, Value("SELECT COUNT(*) AS V FROM Servers;"))
         Assert.False(CreateAccessDatabase(CurDir() + "\terminal.mdb"))
+        ' Where terminal.mdb can't be made, as a folder has its name, no box says a new one was made.
+        Dim folder As String = CurDir()
+        ChDir(Directory.CreateDirectory(Path.Combine(folder, "Blocked", "terminal.mdb")).Parent.FullName)
+        SetConnStr()
+        ChDir(folder)
+        SetConnStr()
     End Sub
 
     <Fact>
@@ -37,28 +51,34 @@ Public Class JobTests
 
     <Fact>
     Public Sub UpStatementCommitsOrRollsBack()
+        Dim files As Integer = OpenFiles()
         Assert.Null(RunSQL("UPDATE Servers SET SessPort=3390 WHERE ID=1;"))
         Assert.Equal(3390L, CLng(Value("SELECT SessPort AS V FROM Servers WHERE ID=1;")))
         Assert.Null(RunSQL("UPDATE Servers SET SessPort=3391 WHERE ID=1; UPDATE NoTable SET x=1;"))
         Assert.Equal(3390L, CLng(Value("SELECT SessPort AS V FROM Servers WHERE ID=1;")))
+        Assert.Equal(files, OpenFiles())
     End Sub
 
     <Fact>
     Public Sub InsertsReturnTheNewID()
+        Dim files As Integer = OpenFiles()
         Dim serverID As Long = ExecSQL("INSERT INTO Servers (SessName, ServerName) VALUES ('Added', '127.0.0.1');")
         Assert.Equal(serverID, CLng(Value("SELECT ID AS V FROM Servers WHERE SessName='Added';")))
         Dim categoryID As Long = ExecSQLCategory("INSERT INTO Category (Category) VALUES ('Added');")
         Assert.Equal(categoryID, CLng(Value("SELECT ID AS V FROM Category WHERE Category='Added';")))
         Assert.True(serverID > 1 And categoryID > 1)
+        Assert.Equal(files, OpenFiles())
     End Sub
 
     <Fact>
     Public Sub FailuresReturnZeroAndAreLogged()
         Dim logPath As String = Application.StartupPath + "\errors.txt"
         Dim logged As Integer = If(File.Exists(logPath), File.ReadAllText(logPath).Length, 0)
+        Dim files As Integer = OpenFiles()
         Assert.Equal(0L, ExecSQL("INSERT INTO NoServers (SessName) VALUES ('x');"))
         Assert.Equal(0L, ExecSQLCategory("INSERT INTO NoCategory (Category) VALUES ('x');"))
         Assert.Null(RunSQL("SELECT * FROM NoTable;"))
+        Assert.Equal(files, OpenFiles())
         Dim log As String = File.ReadAllText(logPath).Substring(logged)
         Assert.Contains("INSERT INTO NoServers", log)
         Assert.Contains("no such table: NoCategory", log)
