@@ -40,13 +40,11 @@ Public Class Checker
                 iTCPerrorLevel = 1
                 bolTestDiag = False
             End If
-        Catch excp As System.Net.Sockets.SocketException
-            ' Winsock 11004 means the name has no address data, and 10060 means the connect timed
-            ' out.
-            If excp.ErrorCode = 11004 Then
+        Catch excp As SocketException
+            If excp.ErrorCode = SocketError.NoData Then
                 iTCPerrorLevel = 1
             End If
-            If excp.ErrorCode = 10060 Then
+            If excp.ErrorCode = SocketError.TimedOut Then
                 iTCPerrorLevel = 1
             End If
             bolTestDiag = False

@@ -5,7 +5,7 @@ Imports System.Net.Sockets
 Namespace Global.Dart.PowerTCP.Sockets
     Public Class Tcp
         Private Client As New TcpClient
-        ' Milliseconds a connect may stay pending before it fails with Winsock's time-out, 10060.
+        ' Milliseconds a connect may stay pending before it fails with Winsock's time-out.
         Public ConnectTimeout As Integer
         Public DoEvents As Boolean
 
@@ -13,7 +13,7 @@ Namespace Global.Dart.PowerTCP.Sockets
             Dim pending As IAsyncResult = Client.BeginConnect(host, port, Nothing, Nothing)
             If Not pending.AsyncWaitHandle.WaitOne(ConnectTimeout) Then
                 Client.Close()
-                Throw New SocketException(10060)
+                Throw New SocketException(SocketError.TimedOut)
             End If
             Client.EndConnect(pending)
         End Sub
