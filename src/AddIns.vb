@@ -179,13 +179,11 @@ Public Module AddIns
         End Sub
     End Structure
     Public Function ExecSQL(ByVal SQL As String) As Long
-        Dim bolData As Boolean
         Dim lngID As Long
         If Not Connected Then
             SetConnStr()
         End If
         Dim cmdCommand As New OleDbCommand
-        Dim localTrans As OleDbTransaction = Nothing
         Dim connExec As OleDbConnection
         connExec = New OleDbConnection(ConnString)
         Try
@@ -210,13 +208,11 @@ Public Module AddIns
         End Try
     End Function
     Public Function ExecSQLCategory(ByVal SQL As String) As Long
-        Dim bolData As Boolean
         Dim lngID As Long
         If Not Connected Then
             SetConnStr()
         End If
         Dim cmdCommand As New OleDbCommand
-        Dim localTrans As OleDbTransaction = Nothing
         Dim connExec As OleDbConnection
         connExec = New OleDbConnection(ConnString)
         Try

@@ -25,7 +25,6 @@ Public Class Checker
 
         Dim iTCPerrorLevel As Integer = 2
         Dim bolTestDiag As Boolean = False
-        Dim sqlWrt As New SQLWriter
         Dim tcpTest As Tcp = New Tcp()
 
         Try
